@@ -143,7 +143,7 @@ Public Class _Default
 
                         If Haka = "25147584" Then
 
-                            verif2 = DateDiff(DateInterval.Day, "01/01/1900", (DateAdd(DateInterval.Day, 30, Today())), Microsoft.VisualBasic.FirstDayOfWeek.Sunday, Microsoft.VisualBasic.FirstWeekOfYear.Jan1)
+                            verif2 = DateDiff(DateInterval.Day, #1/1/1900#, (DateAdd(DateInterval.Day, 30, Today())), Microsoft.VisualBasic.FirstDayOfWeek.Sunday, Microsoft.VisualBasic.FirstWeekOfYear.Jan1)
                             key.SetValue("Haka", CStr(verif2))
                             Restent = 30
                             Lics = "Eval"
@@ -158,7 +158,7 @@ Public Class _Default
                                 key = Registry.LocalMachine.OpenSubKey("SOFTWARE\\SYLEZA\\PikaOne", True)
                             Catch
                             End Try
-                            verif2 = Haka - (DateDiff(DateInterval.Day, "01/01/1900", (Today()), Microsoft.VisualBasic.FirstDayOfWeek.Sunday, Microsoft.VisualBasic.FirstWeekOfYear.Jan1))
+                            verif2 = Haka - (DateDiff(DateInterval.Day, #1/1/1900#, (Today()), Microsoft.VisualBasic.FirstDayOfWeek.Sunday, Microsoft.VisualBasic.FirstWeekOfYear.Jan1))
                             If CInt(verif2) <= 0 Then
                                 If localpays = "fr" Then
                                     Application("Lic") = "Votre version d'évaluation a expirée."
