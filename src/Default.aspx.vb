@@ -125,6 +125,7 @@ Public Class _Default
                         End If
                         Session("Lics") = Application("Lic")
                         Response.AppendHeader("TITLE", Session("Lics"))
+                        Application.Clear()
                         Exit Sub
                     End If
 
@@ -384,8 +385,10 @@ Public Class _Default
                 Catch ex As Exception
 
                     Response.Write(ex.Message.ToString())
-                    oReport.Close()
-                    oReport.Dispose()
+                    If oReport IsNot Nothing Then
+                        oReport.Close()
+                        oReport.Dispose()
+                    End If
                     GC.Collect()
                     GC.WaitForPendingFinalizers()
                     Response.Flush()

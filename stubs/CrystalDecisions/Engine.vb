@@ -120,7 +120,7 @@ Namespace CrystalDecisions.CrystalReports.Engine
                                "; filename=""" & attachmentName & "." & extensions(formatType) & """")
             response.Write(body)
             response.Flush()
-            response.SuppressContent = True
+            response.Close()
             response.End()
         End Sub
     End Class
