@@ -5,10 +5,6 @@
 ' and renders or exports a plain text of what the page applied to it. Only what src/Default.aspx.vb uses; the README
 ' names it.
 
-Imports System.Web
-Imports System.Xml
-Imports CrystalDecisions.Shared
-
 Namespace CrystalDecisions.CrystalReports.Engine
 
     Public Class ReportDocument

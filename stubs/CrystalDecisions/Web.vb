@@ -3,11 +3,6 @@
 ' plain text of its ReportSource; its zoom list posts the page back and raises ViewZoom. Only what src/Default.aspx.vb
 ' uses; the README names it.
 
-Imports System.Web
-Imports System.Web.UI
-Imports System.Web.UI.WebControls
-Imports CrystalDecisions.CrystalReports.Engine
-
 Namespace CrystalDecisions.Web
 
     Public Enum ToolPanelViewType
