@@ -9,7 +9,7 @@ Namespace CrystalDecisions.CrystalReports.Engine
 
     Public Class ReportDocument
         Friend ReportName As String
-        Private _pages As Integer
+        Friend Pages As Integer
         Private _database As Database
         Private _definition As ReportDefinition
         Private _data As DataDefinition
@@ -28,7 +28,7 @@ Namespace CrystalDecisions.CrystalReports.Engine
 
         Private Sub Read(ByVal name As String, ByVal node As XmlElement)
             ReportName = name
-            _pages = Math.Max(1, CInt(Val(node.GetAttribute("PAGES"))))
+            Pages = Math.Max(1, CInt(Val(node.GetAttribute("PAGES"))))
             _database = New Database
             For Each t As XmlElement In node.SelectNodes("TABLE")
                 _database.Tables.Add(New Table(t.GetAttribute("NAME"), t.GetAttribute("SERVER"), t.GetAttribute("DATABASE")))
@@ -47,12 +47,6 @@ Namespace CrystalDecisions.CrystalReports.Engine
             _definition = New ReportDefinition
             _definition.Sections.Add(section)
         End Sub
-
-        Friend ReadOnly Property Pages As Integer
-            Get
-                Return _pages
-            End Get
-        End Property
 
         Public ReadOnly Property Database As Database
             Get
@@ -82,7 +76,7 @@ Namespace CrystalDecisions.CrystalReports.Engine
         Friend Function Rendered() As String
             If _database Is Nothing Then Throw New InvalidOperationException("The report is not loaded.")
             Dim s As New System.Text.StringBuilder
-            s.AppendLine("Report " & ReportName & ", " & _pages & " page(s)")
+            s.AppendLine("Report " & ReportName & ", " & Pages & " page(s)")
             If RecordSelectionFormula <> "" Then s.AppendLine("Selection formula: " & RecordSelectionFormula)
             AppendTables(s, "")
             For Each o As SubreportObject In _definition.Sections(0).ReportObjects
