@@ -6,6 +6,12 @@ Public Class TrialSite
 
     Public Sub New()
         MyBase.New(Days(20))
+        File.WriteAllText(Root & "/reports/Params.rpt",
+            "<REPORT><PARAMETER NAME=""Amount"" TYPE=""7"" KIND=""0"" MULTI=""False""/>" &
+            "<PARAMETER NAME=""Ids"" TYPE=""6"" KIND=""0"" MULTI=""True""/><PARAMETER NAME=""Span"" TYPE=""6"" KIND=""1"" MULTI=""False""/>" &
+            "<PARAMETER NAME=""Code"" TYPE=""11"" KIND=""0"" MULTI=""False""/><PARAMETER NAME=""Letters"" TYPE=""11"" KIND=""1"" MULTI=""False""/>" &
+            "<PARAMETER NAME=""Flag"" TYPE=""8"" KIND=""0"" MULTI=""False""/><PARAMETER NAME=""Day"" TYPE=""9"" KIND=""0"" MULTI=""False""/>" &
+            "<PARAMETER NAME=""Period"" TYPE=""15"" KIND=""1"" MULTI=""False""/></REPORT>")
     End Sub
 End Class
 
@@ -17,12 +23,6 @@ Public Class Jobs
 
     Public Sub New(ByVal site As TrialSite)
         Me.site = site
-        File.WriteAllText(site.Root & "/reports/Params.rpt",
-            "<REPORT><PARAMETER NAME=""Amount"" TYPE=""7"" KIND=""0"" MULTI=""False""/>" &
-            "<PARAMETER NAME=""Ids"" TYPE=""6"" KIND=""0"" MULTI=""True""/><PARAMETER NAME=""Span"" TYPE=""6"" KIND=""1"" MULTI=""False""/>" &
-            "<PARAMETER NAME=""Code"" TYPE=""11"" KIND=""0"" MULTI=""False""/><PARAMETER NAME=""Letters"" TYPE=""11"" KIND=""1"" MULTI=""False""/>" &
-            "<PARAMETER NAME=""Flag"" TYPE=""8"" KIND=""0"" MULTI=""False""/><PARAMETER NAME=""Day"" TYPE=""9"" KIND=""0"" MULTI=""False""/>" &
-            "<PARAMETER NAME=""Period"" TYPE=""15"" KIND=""1"" MULTI=""False""/></REPORT>")
     End Sub
 
     Private Function Config(ByVal name As String, ByVal ParamArray changes() As String) As String
