@@ -37,10 +37,12 @@ Public Class _Default
     Private oReport As ReportDocument
     Private Shared currentColor As Color = New Color
     Private Shared varp1, varp3 As Long
-    Private Shared varp2, varp4, varp5, varp6, varp7, varp8, varp10, varp11, varp12, varp13, varp14, varp15, varp16, varp17, varp18, Mode As String
-    Private Shared formatEX As Integer
-    Private Shared Etat, rfetat, modesrv As String
-    Private Shared SharedeParam, localpays As String
+    Private Shared varp2, varp4, varp5, varp6, varp7, varp8, varp10, varp11, varp12, varp13, varp14, varp15, varp16, varp17, varp18 As String
+    Private Mode As String
+    Private formatEX As Integer
+    Private Etat, rfetat, modesrv As String
+    Private Shared SharedeParam As String
+    Private localpays As String
     Private Shared SharedRestent As Integer
     Private Shared Lics As String
     Private Shared jj, uu, u, i As Integer
@@ -55,21 +57,21 @@ Public Class _Default
     Private Shared objXMLDataDoc As XmlDocument
     Private Shared L As String
     Private Shared CalcSerial As String
-    Private Shared fois As Integer
+    Private fois As Integer
     Private Shared Restent As Long = 0
-    Private Shared T10(19, 7) As String
-    Private Shared selectenr As String = ""
+    Private T10(19, 7) As String
+    Private selectenr As String = ""
     Private Shared zoom As Integer = 100
-    Private Shared UserIPP As String = ""
+    Private UserIPP As String = ""
     Private Shared timeoutweb As Long
     Private Shared Prod As String
-    Private Shared nbconnect As Integer
+    Private nbconnect As Integer
     Private Shared encryptor As TripleDESCryptoServiceProvider
-    Private Shared HTTPREF As String
-    Private Shared COOKIENAME As String
-    Private Shared COOKIEVALUE As String
-    Private Shared COOKIEGET As String
-    Private Shared EXPORTPATH As String
+    Private HTTPREF As String
+    Private COOKIENAME As String
+    Private COOKIEVALUE As String
+    Private COOKIEGET As String
+    Private EXPORTPATH As String
 
     Protected Sub Page_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
         Try
@@ -380,7 +382,11 @@ Public Class _Default
                 XmlReport.XmlResolver = Nothing
 
                 Try
-                    XmlReport.Load(AppDomain.CurrentDomain.BaseDirectory & "/" & UrlDecode(Request.QueryString("xml")) & ".xml")
+                    Dim xmlfile As String = AppDomain.CurrentDomain.BaseDirectory & "/" & UrlDecode(Request.QueryString("xml")) & ".xml"
+                    If Not IsUnderFolder(AppDomain.CurrentDomain.BaseDirectory, New Uri(xmlfile).LocalPath) Then
+                        Throw New UnauthorizedAccessException("Invalid xml path.")
+                    End If
+                    XmlReport.Load(xmlfile)
 
                 Catch ex As Exception
 
@@ -687,12 +693,18 @@ Public Class _Default
                 Try
                     If Len(chemin) = 3 Then
                         Try
+                            If Not IsUnderFolder(chemin, chemin & Replace(Etat, "%20", " ") & extension) Then
+                                Throw New UnauthorizedAccessException("Invalid report path.")
+                            End If
                             oReport.Load(chemin & Replace(Etat, "%20", " ") & extension, OpenReportMethod.OpenReportByTempCopy)
                         Catch exrep1 As Exception
                             Response.Write(exrep1.Message.ToString())
                         End Try
                     Else
                         Try
+                            If Not IsUnderFolder(chemin, chemin & "\" & Replace(Etat, "%20", " ") & extension) Then
+                                Throw New UnauthorizedAccessException("Invalid report path.")
+                            End If
                             oReport.Load(chemin & "\" & Replace(Etat, "%20", " ") & extension, OpenReportMethod.OpenReportByTempCopy)
                         Catch exrep2 As Exception
                             Response.Write(exrep2.Message.ToString())
@@ -1466,7 +1478,7 @@ Public Class _Default
                         MkDir(AppDomain.CurrentDomain.BaseDirectory & "\" & direxp & "\" & user)
                     End If
                 Else
-                    ext = EXPORTPATH
+                    ext = EXPORTPATH & "\"
                     If IsUnderFolder(ext, EXPORTPATH & "\" & direxp & "\" & user) Then
                         MkDir(EXPORTPATH & "\" & direxp & "\" & user)
                     End If
@@ -1490,21 +1502,21 @@ Public Class _Default
 
             If direxp <> "" Then
 
-                If Application("Lic") <> "-" And Request.UserLanguages(0) = "fr" Then
+                If Application("Lic") <> "-" And localpays = "fr" Then
 
                     s = "Evaluation-" & Etat & "-" & user & "-" & Format(Now(), "ddMMyyyy-HHmmss") & "-" & UserIPP
                 End If
 
-                If Application("Lic") = "-" And Request.UserLanguages(0) = "fr" Then
+                If Application("Lic") = "-" And localpays = "fr" Then
                     s = Etat & "-" & user & "-" & Format(Now(), "ddMMyyyy-HHmmss") & "-" & UserIPP
                 End If
 
-                If Application("Lic") <> "-" And Request.UserLanguages(0) <> "fr" Then
+                If Application("Lic") <> "-" And localpays <> "fr" Then
 
                     s = "Evaluation-" & Etat & "-" & user & "-" & Format(Now(), "MMddyyyy-HHmmss") & "-" & UserIPP
                 End If
 
-                If Application("Lic") = "-" And Request.UserLanguages(0) <> "fr" Then
+                If Application("Lic") = "-" And localpays <> "fr" Then
                     s = Etat & "-" & user & "-" & Format(Now(), "MMddyyyy-HHmmss") & "-" & UserIPP
                 End If
 
@@ -1576,21 +1588,21 @@ Public Class _Default
                 End Select
             Else
 
-                If Application("Lic") <> "-" And Request.UserLanguages(0) = "fr" Then
+                If Application("Lic") <> "-" And localpays = "fr" Then
 
                     s = "Evaluation-" & Etat & "-" & Format(Now(), "ddMMyyyy-HHmmss") & "-" & UserIPP
                 End If
 
-                If Application("Lic") = "-" And Request.UserLanguages(0) = "fr" Then
+                If Application("Lic") = "-" And localpays = "fr" Then
                     s = Etat & "-" & Format(Now(), "ddMMyyyy-HHmmss") & "-" & UserIPP
                 End If
 
-                If Application("Lic") <> "-" And Request.UserLanguages(0) <> "fr" Then
+                If Application("Lic") <> "-" And localpays <> "fr" Then
 
                     s = "Evaluation-" & Etat & "-" & Format(Now(), "MMddyyyy-HHmmss") & "-" & UserIPP
                 End If
 
-                If Application("Lic") = "-" And Request.UserLanguages(0) <> "fr" Then
+                If Application("Lic") = "-" And localpays <> "fr" Then
                     s = Etat & "-" & Format(Now(), "MMddyyyy-HHmmss") & "-" & UserIPP
                 End If
 
@@ -1672,8 +1684,8 @@ Public Class _Default
     End Sub
 
     Private Function IsUnderFolder(ByVal baseFolder As String, ByVal target As String) As Boolean
-        Dim root As String = Path.GetFullPath(baseFolder)
-        Return Path.GetFullPath(target).StartsWith(root, StringComparison.OrdinalIgnoreCase)
+        Dim root As String = Path.GetFullPath(baseFolder.Replace("\"c, Path.DirectorySeparatorChar)).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
+        Return Path.GetFullPath(target.Replace("\"c, Path.DirectorySeparatorChar)).StartsWith(root, StringComparison.OrdinalIgnoreCase)
     End Function
 
     Private Function MotcleParam(ByVal v As String) As String
@@ -1719,7 +1731,7 @@ Public Class _Default
                     End Try
                 Case "DATE(7)"
                     Try
-                        resu = DateSerial(DateTime.Now.Year + 1, DateTime.Now.Month, 1)
+                        resu = DateSerial(DateTime.Now.Year + 1, DateTime.Now.Month + 1, 1)
                     Catch
                     End Try
                 Case "DATE(8)"

@@ -34,6 +34,12 @@ Public Class Jobs
         Return "?xml=" & name
     End Function
 
+    Private Shared Function Encrypt(ByVal value As String) As String
+        Dim b() As Byte = Text.Encoding.UTF8.GetBytes(value)
+        Return Convert.ToBase64String(New Security.Cryptography.TripleDESCryptoServiceProvider().CreateEncryptor(
+            Text.Encoding.UTF8.GetBytes("KEY_PLACEHOLDER_24_BYTES"), Text.Encoding.UTF8.GetBytes("8BYTE_IV")).TransformFinalBlock(b, 0, b.Length))
+    End Function
+
     <Fact>
     Public Sub Start_ServesTheExampleInTheViewer()
         Dim body As String = site.Send(Example).Body
@@ -74,6 +80,8 @@ Public Class Jobs
         Assert.Contains("Parameter Flag: False" & vbLf, body)
         Assert.Contains("Parameter Day: " & Today.ToString("yyyy-MM") & "-01 00:00:00" & vbLf, body)
         Assert.Contains("Parameter Period: 2024-01-01 00:00:00..2024-03-31 23:59:00" & vbLf, body)
+        Dim nextMonthNextYear As String = New Date(Today.Year, Today.Month, 1).AddMonths(13).ToString("yyyy-MM-dd")
+        Assert.Contains("Parameter Day: " & nextMonthNextYear & " 00:00:00" & vbLf, site.Send("?xml=Sample&etat=Params&mode=E&p1=Day:DATE(7)").Body)
     End Sub
 
     <Fact>
@@ -87,18 +95,13 @@ Public Class Jobs
 
     <Fact>
     Public Sub AccessControl_RefusesAnotherRefererOrAWrongCookie()
-        Dim encrypt As Func(Of String, String) =
-            Function(v)
-                Dim b() As Byte = Text.Encoding.UTF8.GetBytes(v)
-                Return Convert.ToBase64String(New Security.Cryptography.TripleDESCryptoServiceProvider().CreateEncryptor(
-                    Text.Encoding.UTF8.GetBytes("KEY_PLACEHOLDER_24_BYTES"), Text.Encoding.UTF8.GetBytes("8BYTE_IV")).TransformFinalBlock(b, 0, b.Length))
-            End Function
-        Dim byReferer As String = Config("Referer", "<HTTPREFERER>+", "<HTTPREFERER>" & encrypt("http://portal/reports")) & "&etat=Sample&mode=E"
+        Dim byReferer As String = Config("Referer", "<HTTPREFERER>+", "<HTTPREFERER>" & Encrypt("http://portal/reports")) & "&etat=Sample&mode=E"
         Assert.Equal("<http><body><font color=red>Report: acces denied</font></body></html>", site.Send(byReferer, referer:="http://other/").Body)
         Assert.Contains("Report Sample", site.Send(byReferer, referer:="http://portal/reports").Body)
-        Dim byCookie As String = Config("Cookie", "<COOKIENAME>+", "<COOKIENAME>" & encrypt("auth"), "<COOKIEVALUE>+", "<COOKIEVALUE>" & encrypt("42")) & "&etat=Sample&mode=E"
+        Dim byCookie As String = Config("Cookie", "<COOKIENAME>+", "<COOKIENAME>" & Encrypt("auth"), "<COOKIEVALUE>+", "<COOKIEVALUE>" & Encrypt("42")) & "&etat=Sample&mode=E"
         Assert.Equal("<http><body><font color=red>Acces au rapport non autorise</font></body></html>", site.Send(byCookie, "fr", cookie:="auth=41").Body)
         Assert.Contains("Report Sample", site.Send(byCookie, cookie:="auth=42").Body)
+        Assert.Contains("acces denied", site.Send(byCookie, cookie:="auth=; expires=Thu, 01 Jan 1970 00:00:00 GMT").Body)
     End Sub
 
     <Fact>
@@ -129,6 +132,9 @@ Public Class Jobs
         Dim written As String = Assert.Single(Directory.GetFiles(site.Root & "/out/bob"))
         Assert.Matches("/Evaluation-Sample-bob-\d{8}-\d{6}-127001\.rtf$", written)
         Assert.StartsWith("Report Sample, 3 page(s)", File.ReadAllText(written))
+        Dim saved As String = Config("Saved", "<SAVEEXPORTFILE>+", "<SAVEEXPORTFILE>" & Encrypt(site.Root & "/saved")) & "&etat=Sample&mode=EX1&d=out&u=ann&s=1"
+        site.Send(saved)
+        Assert.Single(Directory.GetFiles(site.Root & "/saved/out/ann"))
     End Sub
 
     <Fact>
@@ -138,6 +144,7 @@ Public Class Jobs
                                             Select f & "=" & Uri.EscapeDataString(Regex.Match(page, "id=""" & f & """ value=""([^""]*)""").Groups(1).Value))
         Dim first As String = site.Send(Example).Body
         Assert.Contains("zoom 100%", first)
+        site.Send(Example.Replace("mode=E", "mode=EX0"))
         Dim chosen As String = site.Send(Example, form:=form(first) & "&__EVENTTARGET=myCrystalReportViewer&__EVENTARGUMENT=150").Body
         Assert.Contains("zoom 150%", chosen)
         Dim again As String = site.Send(Example, form:=form(chosen)).Body
@@ -151,6 +158,12 @@ Public Class Jobs
         Dim noPath As String = Config("NoPath", "<CHEMIN>reports</CHEMIN>", "")
         Assert.StartsWith("<BR>Connection item of file xml not found<BR>", site.Send(noPath & "&etat=Sample&mode=E").Body)
         Assert.StartsWith("Load report failed: Could not find file", site.Send("?xml=Sample&etat=Missing&mode=E").Body)
+        File.Copy(site.Root & "/Sample.xml", site.Root & "-outside.xml")
+        Dim outside As String = site.Send("?xml=../../" & Path.GetFileName(site.Root) & "-outside&etat=Sample&mode=E").Body
+        File.Delete(site.Root & "-outside.xml")
+        Assert.StartsWith("Invalid xml path.", outside)
+        File.Copy(site.Root & "/reports/Sample.rpt", site.Root & "/Outside.rpt")
+        Assert.StartsWith("Invalid report path.", site.Send("?xml=Sample&etat=../Outside&mode=E").Body)
     End Sub
 End Class
 

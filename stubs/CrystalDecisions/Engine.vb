@@ -19,7 +19,10 @@ Namespace CrystalDecisions.CrystalReports.Engine
         Public Sub Load(ByVal filename As String, ByVal method As OpenReportMethod)
             Dim doc As New XmlDocument With {.XmlResolver = Nothing}
             Try
-                doc.Load(filename)
+                ' By path, as the engine opens a report file: no URI unescaping of the name.
+                Using stream As IO.Stream = IO.File.OpenRead(filename)
+                    doc.Load(stream)
+                End Using
             Catch ex As Exception
                 Throw New Exception("Load report failed: " & ex.Message, ex)
             End Try
