@@ -271,10 +271,9 @@ Public Class _Default
 
                 If Trim(rfetat) <> "" And Trim(rfetat) <> "0" And Mode = "E" Then
 
-                    Dim message As String = rfetat
-                    Select Case message
+                    Select Case rfetat
 
-                        Case ("l")
+                        Case "l"
                             myCrystalReportViewer.ShowLastPage()
                         Case Else
                             myCrystalReportViewer.ShowNthPage(Val(Trim(rfetat)))
@@ -350,8 +349,8 @@ Public Class _Default
 
                 Dim i, j, u, Z As Integer
                 Dim XmlReport As XmlDocument
-                Dim Valnomparam() As String = (New String(50) {})
-                Dim Valvalparam() As String = (New String(50) {})
+                Dim Valnomparam(50) As String
+                Dim Valvalparam(50) As String
                 Dim chemin As String
                 Dim extension As String
                 Dim bloc As String
@@ -526,7 +525,6 @@ Public Class _Default
 
                 Try
                     nbconnect = 0
-                    Dim temp As String = ""
                     Dim tempi(2) As String
 
                     For i = 0 To 19
@@ -957,7 +955,6 @@ Public Class _Default
         Dim crTable As CrystalDecisions.CrystalReports.Engine.Table
         Dim crLogoninfo As TableLogOnInfo
         Dim i As Integer
-        Dim subreportName As String
 
         Try
 
@@ -1020,7 +1017,6 @@ Public Class _Default
 
                         subreportObject = CType(reportObject, SubreportObject)
                         subreport = subreportObject.OpenSubreport(subreportObject.SubreportName)
-                        subreportName = subreportObject.Name
 
                         crDatabase = subreport.Database
                         crTables = crDatabase.Tables
@@ -1091,7 +1087,6 @@ Public Class _Default
     Private Sub Parametres(ByVal ParName As String, ByVal ParValue As String, ByVal ParType As String, ByVal ParRangeType As String, ByVal ParMultiValue As String)
 
         Dim u As Integer
-        Dim p As Integer
         Dim paramFields As CrystalDecisions.CrystalReports.Engine.ParameterFieldDefinitions
         Dim paraField As CrystalDecisions.CrystalReports.Engine.ParameterFieldDefinition
         Dim paramValues As CrystalDecisions.Shared.ParameterValues = New CrystalDecisions.Shared.ParameterValues
@@ -1670,7 +1665,7 @@ Public Class _Default
                 GC.WaitForPendingFinalizers()
                 Response.Flush()
 
-                Page.ClientScript.RegisterStartupScript(Me.[GetType](), "view", "<!DOCTYPE html><html><head></head><body onload='window.close();'></body></html>", True)
+                Page.ClientScript.RegisterStartupScript(Me.GetType(), "view", "<!DOCTYPE html><html><head></head><body onload='window.close();'></body></html>", True)
 
                 Current.Response.Write("<!DOCTYPE html><html><head></head><body onload='window.close();'></body></html>")
 
