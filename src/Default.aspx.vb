@@ -331,13 +331,13 @@ Public Class _Default
             SortieCryptoFlux.Write(stringmem, 0, stringmem.Length)
             SortieCryptoFlux.FlushFinalBlock()
             SortieCryptoFlux.Close()
-            valeur = (System.Text.Encoding.UTF8.GetString(ms.ToArray))
+            valeur = System.Text.Encoding.UTF8.GetString(ms.ToArray)
 
         Catch
-            Return ("")
+            Return ""
         End Try
 
-        Return (valeur)
+        Return valeur
 
     End Function
 
@@ -389,7 +389,7 @@ Public Class _Default
 
                 Catch ex As Exception
 
-                    Response.Write(ex.Message.ToString())
+                    Response.Write(ex.Message)
                     If oReport IsNot Nothing Then
                         oReport.Close()
                         oReport.Dispose()
@@ -404,22 +404,22 @@ Public Class _Default
                 selectenr = ""
 
                 Try
-                    selectenr = Trim(XmlReport.GetElementsByTagName("RECORDSELECTIONFORMULA").Item(0).InnerText.ToString())
+                    selectenr = Trim(XmlReport.GetElementsByTagName("RECORDSELECTIONFORMULA").Item(0).InnerText)
                 Catch
                 End Try
 
                 ' ********
                 ' Recupere referer
 
-                HTTPREF = Decrypte2(XmlReport.GetElementsByTagName("HTTPREFERER").Item(0).InnerText.ToString())
+                HTTPREF = Decrypte2(XmlReport.GetElementsByTagName("HTTPREFERER").Item(0).InnerText)
 
                 Try
-                    COOKIENAME = Decrypte2(XmlReport.GetElementsByTagName("COOKIENAME").Item(0).InnerText.ToString())
+                    COOKIENAME = Decrypte2(XmlReport.GetElementsByTagName("COOKIENAME").Item(0).InnerText)
                 Catch
                 End Try
 
                 Try
-                    COOKIEVALUE = Decrypte2(XmlReport.GetElementsByTagName("COOKIEVALUE").Item(0).InnerText.ToString())
+                    COOKIEVALUE = Decrypte2(XmlReport.GetElementsByTagName("COOKIEVALUE").Item(0).InnerText)
                 Catch
                 End Try
 
@@ -429,7 +429,7 @@ Public Class _Default
                 End Try
 
                 Try
-                    EXPORTPATH = Decrypte2(XmlReport.GetElementsByTagName("SAVEEXPORTFILE").Item(0).InnerText.ToString())
+                    EXPORTPATH = Decrypte2(XmlReport.GetElementsByTagName("SAVEEXPORTFILE").Item(0).InnerText)
                 Catch
                 End Try
 
@@ -518,7 +518,7 @@ Public Class _Default
                 Etat = UrlDecode(Request.QueryString("etat"))
 
                 If Application("Lic") = "-" Then
-                    Session("Lics") = UrlDecode(Trim(XmlReport.GetElementsByTagName("TITLE").Item(0).InnerText.ToString()))
+                    Session("Lics") = UrlDecode(Trim(XmlReport.GetElementsByTagName("TITLE").Item(0).InnerText))
                 Else
                     Session("Lics") = Application("Lic")
                 End If
@@ -696,7 +696,7 @@ Public Class _Default
                             End If
                             oReport.Load(chemin & Replace(Etat, "%20", " ") & extension, OpenReportMethod.OpenReportByTempCopy)
                         Catch exrep1 As Exception
-                            Response.Write(exrep1.Message.ToString())
+                            Response.Write(exrep1.Message)
                         End Try
                     Else
                         Try
@@ -705,7 +705,7 @@ Public Class _Default
                             End If
                             oReport.Load(chemin & "\" & Replace(Etat, "%20", " ") & extension, OpenReportMethod.OpenReportByTempCopy)
                         Catch exrep2 As Exception
-                            Response.Write(exrep2.Message.ToString())
+                            Response.Write(exrep2.Message)
                         End Try
                     End If
 
@@ -744,8 +744,8 @@ Public Class _Default
                         Try
                             For Z = 0 To UBound(Valnomparam) - 1
 
-                                If Trim(oReport.DataDefinition.ParameterFields(u).Name.ToString()) = Valnomparam(Z) Then
-                                    Parametres(Trim(oReport.DataDefinition.ParameterFields(u).Name.ToString()), _
+                                If Trim(oReport.DataDefinition.ParameterFields(u).Name) = Valnomparam(Z) Then
+                                    Parametres(Trim(oReport.DataDefinition.ParameterFields(u).Name), _
                                                  Valvalparam(Z), _
                                                  oReport.DataDefinition.ParameterFields(u).ValueType, _
                                                  oReport.DataDefinition.ParameterFields(u).DiscreteOrRangeKind, oReport.DataDefinition.ParameterFields(u).EnableAllowMultipleValue)
@@ -786,7 +786,7 @@ Public Class _Default
             End If
 
         Catch ex As Exception
-            Response.Write(ex.Message.ToString())
+            Response.Write(ex.Message)
 
         End Try
 
@@ -805,7 +805,7 @@ Public Class _Default
                 Catch ex As Exception
 
                     oReport.Dispose()
-                    Response.Write(ex.Message.ToString())
+                    Response.Write(ex.Message)
                     Exit Sub
 
                 End Try
@@ -988,7 +988,7 @@ Public Class _Default
                             crTable.ApplyLogOnInfo(crLogoninfo)
                         Catch ex As Exception
                             oReport.Dispose()
-                            Response.Write((Err.Description.ToString()))
+                            Response.Write(Err.Description)
                             Exit Sub
                         End Try
                         Try
@@ -1048,7 +1048,7 @@ Public Class _Default
 
                                     Catch ex As Exception
                                         subreport.Dispose()
-                                        Response.Write((Err.Description.ToString()))
+                                        Response.Write(Err.Description)
                                         Exit Sub
                                     End Try
                                     Try
@@ -1117,7 +1117,7 @@ Public Class _Default
                                 paraField.ApplyCurrentValues(paramValues)
                                 discreteValue = Nothing
                             Catch
-                                Response.Write((Err.Description.ToString()))
+                                Response.Write(Err.Description)
                             End Try
 
                         Else
@@ -1137,7 +1137,7 @@ Public Class _Default
 
 
                                     Catch
-                                        Response.Write((Err.Description.ToString()))
+                                        Response.Write(Err.Description)
                                     End Try
                                 End If
                             Next u
@@ -1172,7 +1172,7 @@ Public Class _Default
                                     paraField.ApplyCurrentValues(paramValues)
                                     rangeValue = Nothing
                                 Catch
-                                    Response.Write((Err.Description.ToString()))
+                                    Response.Write(Err.Description)
                                 End Try
                             Next u
 
@@ -1192,7 +1192,7 @@ Public Class _Default
                                 paraField.ApplyCurrentValues(paramValues)
                                 rangeValue = Nothing
                             Catch
-                                Response.Write((Err.Description.ToString()))
+                                Response.Write(Err.Description)
                             End Try
                         End If
                     End If
@@ -1210,7 +1210,7 @@ Public Class _Default
                                 discreteValue = Nothing
 
                             Catch
-                                Response.Write((Err.Description.ToString()))
+                                Response.Write(Err.Description)
                             End Try
 
                         Else
@@ -1231,7 +1231,7 @@ Public Class _Default
                                         discreteValue = Nothing
 
                                     Catch
-                                        Response.Write((Err.Description.ToString()))
+                                        Response.Write(Err.Description)
 
                                     End Try
                                 End If
@@ -1265,7 +1265,7 @@ Public Class _Default
                                     paraField.ApplyCurrentValues(paramValues)
                                     rangeValue = Nothing
                                 Catch
-                                    Response.Write((Err.Description.ToString()))
+                                    Response.Write(Err.Description)
                                 End Try
                             Next u
 
@@ -1284,7 +1284,7 @@ Public Class _Default
                                 paraField.ApplyCurrentValues(paramValues)
                                 rangeValue = Nothing
                             Catch
-                                Response.Write((Err.Description.ToString()))
+                                Response.Write(Err.Description)
                             End Try
                         End If
                     End If
@@ -1301,7 +1301,7 @@ Public Class _Default
                             discreteValue = Nothing
 
                         Catch
-                            Response.Write((Err.Description.ToString()))
+                            Response.Write(Err.Description)
                         End Try
                     End If
 
@@ -1322,7 +1322,7 @@ Public Class _Default
                                 discreteValue = Nothing
 
                             Catch
-                                Response.Write((Err.Description.ToString()))
+                                Response.Write(Err.Description)
                             End Try
                         Else
                             Try
@@ -1346,12 +1346,12 @@ Public Class _Default
 
 
                                         Catch
-                                            Response.Write((Err.Description.ToString()))
+                                            Response.Write(Err.Description)
                                         End Try
                                     End If
                                 Next u
                             Catch ex As Exception
-                                Response.Write((Err.Description.ToString()))
+                                Response.Write(Err.Description)
                             End Try
                         End If
                     End If
@@ -1392,7 +1392,7 @@ Public Class _Default
                                     paraField.ApplyCurrentValues(paramValues)
                                     rangeValue = Nothing
                                 Catch
-                                    Response.Write((Err.Description.ToString()))
+                                    Response.Write(Err.Description)
                                 End Try
                             Next u
 
@@ -1420,7 +1420,7 @@ Public Class _Default
                                 paraField.ApplyCurrentValues(paramValues)
                                 rangeValue = Nothing
                             Catch
-                                Response.Write((Err.Description.ToString()))
+                                Response.Write(Err.Description)
                             End Try
                         End If
                     End If
@@ -1672,7 +1672,7 @@ Public Class _Default
             End If
         Catch ex As Exception
 
-            Response.Write((ex.Message.ToString()))
+            Response.Write(ex.Message)
 
         End Try
 
