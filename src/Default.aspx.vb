@@ -37,25 +37,14 @@ Public Class _Default
     Private oReport As ReportDocument
     Private Shared currentColor As Color = New Color
     Private Shared varp1, varp3 As Long
-    Private Shared varp2, varp4, varp5, varp6, varp7, varp8, varp10, varp11, varp12, varp13, varp14, varp15, varp16, varp17, varp18 As String
+    Private Shared varp2, varp4, varp5, varp6, varp15, varp16, varp17, varp18 As String
     Private Mode As String
     Private formatEX As Integer
     Private Etat, rfetat, modesrv As String
-    Private Shared SharedeParam As String
     Private localpays As String
-    Private Shared SharedRestent As Integer
     Private Shared Lics As String
-    Private Shared jj, uu, u, i As Integer
-
-    Private Shared g(4) As String
     Private Shared OPT(17) As Integer
-    Private Shared tbValue(50), SharedtbName(50), tb(900, 4) As String
     Private Shared secco As Long = -1
-    Private Shared test As Integer = 0
-    Private Shared compte As Integer
-    Private Shared fileimport As String
-    Private Shared objXMLDataDoc As XmlDocument
-    Private Shared L As String
     Private Shared CalcSerial As String
     Private fois As Integer
     Private Shared Restent As Long = 0
@@ -63,10 +52,8 @@ Public Class _Default
     Private selectenr As String = ""
     Private Shared zoom As Integer = 100
     Private UserIPP As String = ""
-    Private Shared timeoutweb As Long
     Private Shared Prod As String
     Private nbconnect As Integer
-    Private Shared encryptor As TripleDESCryptoServiceProvider
     Private HTTPREF As String
     Private COOKIENAME As String
     Private COOKIEVALUE As String
