@@ -36,15 +36,15 @@ Public Class _Default
 
     Private oReport As ReportDocument
     Private Shared currentColor As Color = New Color
-    Private Shared varp1, varp3 As Long
-    Private Shared varp2, varp4, varp5, varp6, varp15, varp16, varp17, varp18 As String
+    Private Shared toolPanelWidth, treeBorderStyle As Long
+    Private Shared treeBackColor, treeBorderWidth, treeBorderColor, treeForeColor, viewerWidth, viewerHeight, viewerTop, viewerLeft As String
     Private Mode As String
     Private formatEX As Integer
     Private Etat, rfetat, modesrv As String
     Private localpays As String
     Private Shared Lics As String
     Private Shared OPT(17) As Integer
-    Private Shared secco As Long = -1
+    Private Shared reportNumber As Long = -1
     Private Shared CalcSerial As String
     Private fois As Integer
     Private Shared Restent As Long = 0
@@ -217,30 +217,30 @@ Public Class _Default
 
             Try
 
-                myCrystalReportViewer.ToolPanelWidth = varp1
-                currentColor = System.Drawing.ColorTranslator.FromHtml(varp2)
+                myCrystalReportViewer.ToolPanelWidth = toolPanelWidth
+                currentColor = System.Drawing.ColorTranslator.FromHtml(treeBackColor)
                 myCrystalReportViewer.GroupTreeStyle.BackColor = currentColor
-                myCrystalReportViewer.GroupTreeStyle.BorderStyle = varp3
-                myCrystalReportViewer.GroupTreeStyle.BorderWidth = Unit.Parse(varp4)
-                currentColor = System.Drawing.ColorTranslator.FromHtml(varp5)
+                myCrystalReportViewer.GroupTreeStyle.BorderStyle = treeBorderStyle
+                myCrystalReportViewer.GroupTreeStyle.BorderWidth = Unit.Parse(treeBorderWidth)
+                currentColor = System.Drawing.ColorTranslator.FromHtml(treeBorderColor)
                 myCrystalReportViewer.GroupTreeStyle.BorderColor = currentColor
-                currentColor = System.Drawing.ColorTranslator.FromHtml(varp6)
+                currentColor = System.Drawing.ColorTranslator.FromHtml(treeForeColor)
                 myCrystalReportViewer.GroupTreeStyle.ForeColor = currentColor
 
             Catch
             End Try
 
             Try
-                If varp18 <> "0px" Then
-                    myCrystalReportViewer.Style.Add("LEFT", varp18)
+                If viewerLeft <> "0px" Then
+                    myCrystalReportViewer.Style.Add("LEFT", viewerLeft)
                 End If
                 myCrystalReportViewer.Style("position") = "relative"
-                If varp17 <> "0px" Then
-                    myCrystalReportViewer.Style("TOP") = varp17
+                If viewerTop <> "0px" Then
+                    myCrystalReportViewer.Style("TOP") = viewerTop
                 End If
-                If varp15 <> "350px" And varp16 <> "50px" Then
-                    myCrystalReportViewer.Width = Mid(varp15, 1, InStr((varp15), "px") - 1)
-                    myCrystalReportViewer.Height = Mid(varp16, 1, InStr((varp16), "px") - 1)
+                If viewerWidth <> "350px" And viewerHeight <> "50px" Then
+                    myCrystalReportViewer.Width = Mid(viewerWidth, 1, InStr(viewerWidth, "px") - 1)
+                    myCrystalReportViewer.Height = Mid(viewerHeight, 1, InStr(viewerHeight, "px") - 1)
                 End If
             Catch
             End Try
@@ -753,14 +753,14 @@ Public Class _Default
 
                 If Left(Mode, 2) = "EX" Then
 
-                    ExporterPDF()
+                    Exporter()
 
                 End If
 
             Else
                 If Left(Mode, 2) = "EX" Then
 
-                    ExporterPDF()
+                    Exporter()
                 Else
                     Try
                         oReport = Session("Report" & Trim(Label1.Text))
@@ -785,8 +785,8 @@ Public Class _Default
             Dim XmlReport As New XmlDocument
             XmlReport.XmlResolver = Nothing
             If fois = 0 Then
-                secco = secco + 1
-                Label1.Text = Trim(secco)
+                reportNumber = reportNumber + 1
+                Label1.Text = Trim(reportNumber)
                 Try
                     XmlReport.Load(AppDomain.CurrentDomain.BaseDirectory & "/" & UrlDecode(Request.QueryString("xml").ToString()) & ".xml")
                 Catch ex As Exception
@@ -802,12 +802,12 @@ Public Class _Default
                     currentColor = System.Drawing.ColorTranslator.FromHtml(XmlReport.GetElementsByTagName("BORDERCOLOR").Item(0).InnerText)
                     myCrystalReportViewer.BorderColor = currentColor
                     myCrystalReportViewer.BorderWidth = Unit.Parse(XmlReport.GetElementsByTagName("BORDERWIDTH").Item(0).InnerText)
-                    varp15 = XmlReport.GetElementsByTagName("WIDTH").Item(0).InnerText
-                    varp16 = XmlReport.GetElementsByTagName("HEIGHT").Item(0).InnerText
+                    viewerWidth = XmlReport.GetElementsByTagName("WIDTH").Item(0).InnerText
+                    viewerHeight = XmlReport.GetElementsByTagName("HEIGHT").Item(0).InnerText
                     myCrystalReportViewer.BestFitPage = XmlReport.GetElementsByTagName("BESTFITPAGE").Item(0).InnerText
                     myCrystalReportViewer.BorderStyle = CInt(XmlReport.GetElementsByTagName("BORDERSTYLE").Item(0).InnerText)
-                    varp17 = XmlReport.GetElementsByTagName("TOP").Item(0).InnerText
-                    varp18 = XmlReport.GetElementsByTagName("LEFT").Item(0).InnerText
+                    viewerTop = XmlReport.GetElementsByTagName("TOP").Item(0).InnerText
+                    viewerLeft = XmlReport.GetElementsByTagName("LEFT").Item(0).InnerText
                     myCrystalReportViewer.HasExportButton = CBool(OPT(0))
                     myCrystalReportViewer.HasPrintButton = CBool(OPT(1))
                     myCrystalReportViewer.HasRefreshButton = CBool(OPT(2))
@@ -851,35 +851,35 @@ Public Class _Default
                     End If
 
                     If XmlReport.GetElementsByTagName("PAGETOTREERATIO").Item(0).InnerText <> "0" Then
-                        varp1 = Val(XmlReport.GetElementsByTagName("PAGETOTREERATIO").Item(0).InnerText)
-                        myCrystalReportViewer.ToolPanelWidth = Val(varp1)
+                        toolPanelWidth = Val(XmlReport.GetElementsByTagName("PAGETOTREERATIO").Item(0).InnerText)
+                        myCrystalReportViewer.ToolPanelWidth = toolPanelWidth
                     End If
 
                     If XmlReport.GetElementsByTagName("TREEBACKCOLOR").Item(0).InnerText <> "" Then
-                        varp2 = XmlReport.GetElementsByTagName("TREEBACKCOLOR").Item(0).InnerText
-                        currentColor = System.Drawing.ColorTranslator.FromHtml(varp2)
+                        treeBackColor = XmlReport.GetElementsByTagName("TREEBACKCOLOR").Item(0).InnerText
+                        currentColor = System.Drawing.ColorTranslator.FromHtml(treeBackColor)
                         myCrystalReportViewer.GroupTreeStyle.BackColor = currentColor
                     End If
 
                     If XmlReport.GetElementsByTagName("TREEBORDERSTYLE").Item(0).InnerText <> "" Then
-                        varp3 = CInt(XmlReport.GetElementsByTagName("TREEBORDERSTYLE").Item(0).InnerText)
-                        myCrystalReportViewer.GroupTreeStyle.BorderStyle = varp3
+                        treeBorderStyle = CInt(XmlReport.GetElementsByTagName("TREEBORDERSTYLE").Item(0).InnerText)
+                        myCrystalReportViewer.GroupTreeStyle.BorderStyle = treeBorderStyle
                     End If
 
                     If XmlReport.GetElementsByTagName("TREEBORDERWIDH").Item(0).InnerText <> "0" And XmlReport.GetElementsByTagName("TREEBORDERWIDH").Item(0).InnerText <> "" Then
-                        varp4 = XmlReport.GetElementsByTagName("TREEBORDERWIDH").Item(0).InnerText
-                        myCrystalReportViewer.GroupTreeStyle.BorderWidth = Unit.Parse(varp4)
+                        treeBorderWidth = XmlReport.GetElementsByTagName("TREEBORDERWIDH").Item(0).InnerText
+                        myCrystalReportViewer.GroupTreeStyle.BorderWidth = Unit.Parse(treeBorderWidth)
                     End If
 
                     If XmlReport.GetElementsByTagName("TREEBORDERCOLOR").Item(0).InnerText <> "" Then
-                        varp5 = XmlReport.GetElementsByTagName("TREEBORDERCOLOR").Item(0).InnerText
-                        currentColor = System.Drawing.ColorTranslator.FromHtml(varp5)
+                        treeBorderColor = XmlReport.GetElementsByTagName("TREEBORDERCOLOR").Item(0).InnerText
+                        currentColor = System.Drawing.ColorTranslator.FromHtml(treeBorderColor)
                         myCrystalReportViewer.GroupTreeStyle.BorderColor = currentColor
                     End If
 
                     If XmlReport.GetElementsByTagName("TREEFORCOLOR").Item(0).InnerText <> "" Then
-                        varp6 = XmlReport.GetElementsByTagName("TREEFORCOLOR").Item(0).InnerText
-                        currentColor = System.Drawing.ColorTranslator.FromHtml(varp6)
+                        treeForeColor = XmlReport.GetElementsByTagName("TREEFORCOLOR").Item(0).InnerText
+                        currentColor = System.Drawing.ColorTranslator.FromHtml(treeForeColor)
                         myCrystalReportViewer.GroupTreeStyle.ForeColor = currentColor
                     End If
 
@@ -1426,7 +1426,7 @@ Public Class _Default
 
     End Sub
 
-    Private Sub ExporterPDF()
+    Private Sub Exporter()
         Try
             If selectenr <> "" Then
                 oReport.RecordSelectionFormula = selectenr
@@ -1435,12 +1435,9 @@ Public Class _Default
         End Try
 
         Dim s As String = ""
-        Dim save As Integer = 0
         Dim user As String = ""
         Dim direxp As String = ""
-        Dim ext As String = ""
-        direxp = ""
-        ext = ""
+        Dim rootexp As String = ""
 
         modesrv = ""
         Try
@@ -1455,13 +1452,13 @@ Public Class _Default
 
                 If Trim(EXPORTPATH) = "" Then
 
-                    ext = AppDomain.CurrentDomain.BaseDirectory
-                    If IsUnderFolder(ext, AppDomain.CurrentDomain.BaseDirectory & "\" & direxp & "\" & user) Then
+                    rootexp = AppDomain.CurrentDomain.BaseDirectory
+                    If IsUnderFolder(rootexp, AppDomain.CurrentDomain.BaseDirectory & "\" & direxp & "\" & user) Then
                         MkDir(AppDomain.CurrentDomain.BaseDirectory & "\" & direxp & "\" & user)
                     End If
                 Else
-                    ext = EXPORTPATH & "\"
-                    If IsUnderFolder(ext, EXPORTPATH & "\" & direxp & "\" & user) Then
+                    rootexp = EXPORTPATH & "\"
+                    If IsUnderFolder(rootexp, EXPORTPATH & "\" & direxp & "\" & user) Then
                         MkDir(EXPORTPATH & "\" & direxp & "\" & user)
                     End If
                 End If
@@ -1503,67 +1500,67 @@ Public Class _Default
                 End If
 
                 Dim exp1 As String = ""
-                If Not IsUnderFolder(ext, ext & direxp & "\" & user & "\" & s) Then
+                If Not IsUnderFolder(rootexp, rootexp & direxp & "\" & user & "\" & s) Then
                     Throw New UnauthorizedAccessException("Invalid export path.")
                 End If
                 Select Case formatEX
                     Case 0
 
-                        exp1 = ext & direxp & "\" & user & "\" & s & ".pdf"
+                        exp1 = rootexp & direxp & "\" & user & "\" & s & ".pdf"
 
                         oReport.ExportToDisk(ExportFormatType.PortableDocFormat, exp1)
 
                     Case 1
 
-                        exp1 = ext & direxp & "\" & user & "\" & s & ".rtf"
+                        exp1 = rootexp & direxp & "\" & user & "\" & s & ".rtf"
 
                         oReport.ExportToDisk(ExportFormatType.EditableRTF, exp1)
 
                     Case 2
 
-                        exp1 = ext & direxp & "\" & user & "\" & s & ".xls"
+                        exp1 = rootexp & direxp & "\" & user & "\" & s & ".xls"
 
                         oReport.ExportToDisk(ExportFormatType.Excel, exp1)
 
                     Case 3
 
-                        exp1 = ext & direxp & "\" & user & "\" & s & ".xls"
+                        exp1 = rootexp & direxp & "\" & user & "\" & s & ".xls"
 
                         oReport.ExportToDisk(ExportFormatType.ExcelRecord, exp1)
 
                     Case 4
 
-                        exp1 = ext & direxp & "\" & user & "\" & s & ".rtf"
+                        exp1 = rootexp & direxp & "\" & user & "\" & s & ".rtf"
 
                         oReport.ExportToDisk(ExportFormatType.RichText, exp1)
 
                     Case 5
 
-                        exp1 = ext & direxp & "\" & user & "\" & s & ".doc"
+                        exp1 = rootexp & direxp & "\" & user & "\" & s & ".doc"
 
                         oReport.ExportToDisk(ExportFormatType.WordForWindows, exp1)
 
                     Case 6
 
-                        exp1 = ext & direxp & "\" & user & "\" & s & ".rpt"
+                        exp1 = rootexp & direxp & "\" & user & "\" & s & ".rpt"
 
                         oReport.ExportToDisk(ExportFormatType.CrystalReport, exp1)
 
                     Case 7
 
-                        exp1 = ext & direxp & "\" & user & "\" & s & ".xlsx"
+                        exp1 = rootexp & direxp & "\" & user & "\" & s & ".xlsx"
 
                         oReport.ExportToDisk(ExportFormatType.ExcelWorkbook, exp1)
 
                     Case 8
 
-                        exp1 = ext & direxp & "\" & user & "\" & s & ".rptr"
+                        exp1 = rootexp & direxp & "\" & user & "\" & s & ".rptr"
 
                         oReport.ExportToDisk(ExportFormatType.RPTR, exp1)
 
                     Case Else
 
-                        exp1 = ext & direxp & "\" & user & "\" & s & ".pdf"
+                        exp1 = rootexp & direxp & "\" & user & "\" & s & ".pdf"
 
                         oReport.ExportToDisk(ExportFormatType.PortableDocFormat, exp1)
 
