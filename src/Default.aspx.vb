@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Security
 Imports Microsoft.Win32
-Imports system.Diagnostics
+Imports System.Diagnostics
 Imports System.IO.IsolatedStorage
 Imports System.IO.FileStream
 Imports System.Runtime.InteropServices.Marshal

@@ -1,4 +1,4 @@
-' The page's jobs, through the real host, against the built site with a trial key (see ../shared/NOTES.md, "The jobs").
+' What the page does, through the real host, against the built site with a trial key.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Public Class TrialSite
@@ -15,7 +15,7 @@ Public Class TrialSite
     End Sub
 End Class
 
-Public Class Jobs
+Public Class PageTests
     Implements IClassFixture(Of TrialSite)
 
     Private Const Example As String = "?xml=Sample&etat=Sample&mode=E&p1=Year:2024&p2=Region:North"
